@@ -50,7 +50,7 @@ namespace PRIRORIO.BradarenModels
             ERRORENFD = Convert.ToInt32(SdiFatturaAttiva.InErrore);
             // The error text is cut to the column's maximum length so saving does not fail on an
             // overlong description.
-            DESCRERRORENFD = SdiFatturaAttiva.Errore_Descrizione.ToValidString(Db.GetMaxLength<string>("ARKNFD", () => DESCRERRORENFD));
+            DESCRERRORENFD = ToValidString(SdiFatturaAttiva.Errore_Descrizione, Db.GetMaxLength<string>("ARKNFD", () => DESCRERRORENFD));
             STATOTRASMISSIONENFD = SdiFatturaAttiva.enmStatoTrasmissione.Value();
             DATATRASMISSIONENFD = SdiFatturaAttiva.Data_InvioSDI.ToJulianDate();
             TIMETRASMISSIONENFD = SdiFatturaAttiva.Data_InvioSDI.HasValue ? SdiFatturaAttiva.Data_InvioSDI.Value.ToString("HHmmss") : TIMETRASMISSIONENFD;

@@ -134,7 +134,7 @@ namespace PRIRORIO.BradarenModels
             // Devo fare il casting dell'xml a causa dell'incompatibilità dello schema xml (http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.2/Schema_del_file_xml_FatturaPA_v1.2.xsd) con quello reale.
             XmlDocument xmlDoc = FatturaPassiva.GetXmlDocument();
 
-            if (FatturaPassiva.GetFormatoTrasmissioneSdi(xmlDoc) == enmFormatoTrasmissioneSdi.FPR12)
+            if (FatturaPassiva.GetFormatoTrasmissioneSdi(xmlDoc) == enmFormatoTrasmissioneSdi.FSM10)
             {
                 // Fattura di tipo semplificata
                 return ToEntity_Semplificata(Db, FatturaPassiva, xmlDoc);
@@ -456,12 +456,12 @@ namespace PRIRORIO.BradarenModels
             entity.HOSTHEAD = myUri.Scheme + "://" + myUri.Authority;
             entity.PATHANDQUERYHEAD = myUri.PathAndQuery;
             
-            entity.STATOHEAD = (int)enmStatoDocumentoPassivoBradaren.DaElab;
+            entity.STATOHEAD = (int)enmStatoDocumentoPassivoBradaren.PRIRORIO_DaAggiornare;
             entity.AGGIORNAMENTOHEAD = (int)enmStatoAggiornamentoDocumento.DaAggiornare;
 
             // CHECK1HEAD is "Y" only for documents flagged in error; otherwise it is a single
             // space, like the other blank columns.
-            entity.CHECK1HEAD = FatturaPassiva.enmInErrore == enmBoolean.Y ? "Y" : " ";
+            entity.CHECK1HEAD = FatturaPassiva.enmInErrore == enmBoolean.True ? "Y" : " ";
 
             return entity;
         }

@@ -53,14 +53,14 @@ namespace PRIRORIO.BradarenModels
         }
 
         /// <summary>
-        /// FPA12 invoices carry their VAT per goods line, the others in DatiRiepilogo blocks, so
+        /// FSM10 invoices carry their VAT per goods line, the others in DatiRiepilogo blocks, so
         /// each format has its own reader.
         /// </summary>
         public static List<FPIIVA> ToEntities(OracleBradarenEntities Db, DocumentoPassivo FatturaPassiva)
         {
             XmlDocument xmlDoc = FatturaPassiva.GetXmlDocument();
 
-            if (FatturaPassiva.GetFormatoTrasmissioneSdi(xmlDoc) == enmFormatoTrasmissioneSdi.FPA12)
+            if (FatturaPassiva.GetFormatoTrasmissioneSdi(xmlDoc) == enmFormatoTrasmissioneSdi.FSM10)
             {
                 return ToEntities_Semplificata(Db, FatturaPassiva, xmlDoc);
             }
@@ -71,7 +71,7 @@ namespace PRIRORIO.BradarenModels
         }
 
         /// <summary>
-        /// PER FATTURE SEMPLIFICATE (FPA12)
+        /// PER FATTURE SEMPLIFICATE (FSM10)
         /// </summary>
         private static List<FPIIVA> ToEntities_Semplificata(OracleBradarenEntities Db, DocumentoPassivo FatturaPassiva, XmlDocument xmlDoc)
         {

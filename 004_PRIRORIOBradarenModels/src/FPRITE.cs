@@ -31,7 +31,7 @@ namespace PRIRORIO.BradarenModels
             XmlDocument xmlDoc = FatturaPassiva.GetXmlDocument();
 
             // NON SONO PREVISTE FATTURE SEMPLIFICATE CON RITENUTE.
-            if (FatturaPassiva.GetFormatoTrasmissioneSdi(xmlDoc) == enmFormatoTrasmissioneSdi.FPA12)
+            if (FatturaPassiva.GetFormatoTrasmissioneSdi(xmlDoc) == enmFormatoTrasmissioneSdi.FSM10)
             {
                 return FPRITEs;
             }

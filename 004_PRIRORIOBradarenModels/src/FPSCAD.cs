@@ -56,7 +56,7 @@ namespace PRIRORIO.BradarenModels
             XmlDocument xmlDoc = FatturaPassiva.GetXmlDocument();
 
             // NON SONO PREVISTE FATTURE SEMPLIFICATE CON PAGAMENTI.
-            if (FatturaPassiva.GetFormatoTrasmissioneSdi(xmlDoc) == enmFormatoTrasmissioneSdi.FPA12)
+            if (FatturaPassiva.GetFormatoTrasmissioneSdi(xmlDoc) == enmFormatoTrasmissioneSdi.FSM10)
             {
                 return FPSCADs;
             }

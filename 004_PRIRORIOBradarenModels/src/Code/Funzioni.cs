@@ -22,7 +22,7 @@ namespace PRIRORIO.BradarenModels.Code
         /// <summary>
         /// Converte DateTime nel formato Julian.
         /// </summary>
-        public static int ToJulianDate(DateTime? date)
+        public static int ToJulianDate(this DateTime? date)
         {
             return date == null ? 0 : (date.Value - ZeroJulianDate).Days;
         }

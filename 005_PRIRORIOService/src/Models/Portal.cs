@@ -148,7 +148,7 @@ namespace PRIRORIO.Service.Models
         {
             mUD.Pause();
             mSDA.Pause();
-            mSDP.Continue();
+            mSDP.Pause();
         }
 
         private void mTimerMonitor_Elapsed(object sender, ElapsedEventArgs e)

@@ -78,9 +78,7 @@ namespace PRIRORIO.Service.Models
 			mSettings = Settings;
 			mCookieContainer = CookieContainer;
 
-			// This constructor seeds the interval from TimerScansioneFile, unlike the default one,
-			// which uses TimerPollingWeb.
-			mTimerInterval = mSettings.TimerScansioneFile;
+			mTimerInterval = mSettings.TimerPollingWeb;
 		}
 
 		/// <summary>
@@ -400,9 +398,8 @@ namespace PRIRORIO.Service.Models
 						}
 						else
 						{
-							// UpdateEntity receives the context, but no SaveChanges follows in
-							// this method.
 							fpHead.UpdateEntity(db, documentoPassivo);
+							db.SaveChanges();
 							DocumentoAggiornato(documentoPassivo.Documento_id);
 						}
 
