@@ -10,7 +10,7 @@ if ! mariadb-admin ping >/dev/null 2>&1; then
   for i in $(seq 1 60); do mariadb-admin ping >/dev/null 2>&1 && break; sleep 0.5; done
 fi
 mariadb -e "SET GLOBAL old_mode='UTF8_IS_UTF8MB3,NO_NULL_COLLATION_IDS';
-CREATE DATABASE IF NOT EXISTS bradaren DEFAULT CHARACTER SET utf8;
+CREATE DATABASE IF NOT EXISTS bradaren DEFAULT CHARACTER SET utf8mb4;
 CREATE USER IF NOT EXISTS 'bradaren'@'127.0.0.1' IDENTIFIED BY 'bradaren';
 CREATE USER IF NOT EXISTS 'bradaren'@'localhost' IDENTIFIED BY 'bradaren';
 GRANT ALL ON bradaren.* TO 'bradaren'@'127.0.0.1';
