@@ -139,12 +139,11 @@ namespace GarriTro.Tests
 		[Fact]
 		public void Arknfd_UpdateEntityFromThenSaveChanges()
 		{
-			string nome = "IT01234567890_" + Guid.NewGuid().ToString("N").Substring(0, 8) + ".xml";
+			int daElaborare;
+			using (var db = TestSupport.Db()) daElaborare = db.Test();
+			string nome = TestSupport.NuovoArknfd();
 			using (var db = TestSupport.Db())
 			{
-				int daElaborare = db.Test();
-				db.ARKNFD.Add(new ARKNFD { NOMEFILENFD = nome, STATOINTERMEDIARIONFD = "rice" });
-				db.SaveChanges();
 				Assert.Equal(daElaborare + 1, db.Test());
 
 				var stato = new SdiDocumentoAttivo

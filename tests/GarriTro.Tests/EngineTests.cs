@@ -109,12 +109,7 @@ namespace GarriTro.Tests
 		[Fact]
 		public void PushedActiveStatus_UpdatesItsArknfdRow()
 		{
-			string nome = "IT01234567890_" + Guid.NewGuid().ToString("N").Substring(0, 8) + ".xml";
-			using (var db = TestSupport.Db())
-			{
-				db.ARKNFD.Add(new ARKNFD { NOMEFILENFD = nome, STATOINTERMEDIARIONFD = "rice" });
-				db.SaveChanges();
-			}
+			string nome = TestSupport.NuovoArknfd();
 			File.WriteAllText(Path.Combine(F.Stub.Data, nome + ".json"), JsonConvert.SerializeObject(new SdiDocumentoAttivo
 			{
 				NomeFile = nome, enmStatoTrasmissione = enmStatoTrasmissioneDocumentoAttivo.SDI_DecorrenzaTermini, PublicPdfLink = F.Stub.Host + "/Pdf/" + nome

@@ -134,12 +134,7 @@ namespace GarriTro.Tests
 		[Fact]
 		public void SyncDocumentiAttivi_UpdatesTheArknfdRowAndReportsIt()
 		{
-			string nome = "IT01234567890_" + Guid.NewGuid().ToString("N").Substring(0, 8) + ".xml";
-			using (var db = TestSupport.Db())
-			{
-				db.ARKNFD.Add(new ARKNFD { NOMEFILENFD = nome, STATOINTERMEDIARIONFD = "rice" });
-				db.SaveChanges();
-			}
+			string nome = TestSupport.NuovoArknfd();
 			using (var portale = new Ascoltatore())
 			{
 				var sda = new SyncDocumentiAttivi(new Settings { Host = portale.Host, ConnessioneOracle = TestSupport.Connessione }, new CookieContainer(), null);

@@ -38,6 +38,20 @@ namespace GarriTro.Tests
 			};
 		}
 
+		/// <summary>
+		/// Adds an ARKNFD row still to process under a new file name, and gives the name.
+		/// </summary>
+		public static string NuovoArknfd()
+		{
+			string nome = "IT01234567890_" + Guid.NewGuid().ToString("N").Substring(0, 8) + ".xml";
+			using (var db = Db())
+			{
+				db.ARKNFD.Add(new ARKNFD { NOMEFILENFD = nome, STATOINTERMEDIARIONFD = "rice" });
+				db.SaveChanges();
+			}
+			return nome;
+		}
+
 		public static string TempDir()
 		{
 			string dir = Path.Combine(Path.GetTempPath(), "garritro-tests", Guid.NewGuid().ToString("N"));
