@@ -7,7 +7,7 @@
 set -u
 cd "$(dirname "$0")/.."
 missing=""
-for p in mono-complete xvfb xauth mariadb-server gcc; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
+for p in mono-complete xvfb xauth x11-utils mariadb-server gcc; do dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"; done
 if [ -n "$missing" ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >/dev/null || exit 1
 fi
@@ -15,7 +15,8 @@ bash stubs/mariadb/start.sh || exit 1
 dotnet build GarriTro.slnx -nologo -v q -clp:ErrorsOnly || exit 1
 
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
-export MONO_IOMAP=all XDG_CONFIG_HOME="$(mktemp -d)"
+# stubs/net stands in for Windows' NET command, which the engine runs before unpacking stylesheets.
+export MONO_IOMAP=all XDG_CONFIG_HOME="$(mktemp -d)" PATH="$PWD/stubs/net:$PATH"
 passed=0; failed=0; status=0
 for assembly in tests/GarriTro.Tests/bin/GarriTro.Tests.dll tests/WebUpdate.Tests/bin/WebUpdate.Tests.dll; do
   log="$(mktemp)"

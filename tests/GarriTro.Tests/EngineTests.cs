@@ -6,7 +6,6 @@ using PRIRORIO.Service.Models;
 using PRIRORIO.Shared;
 using System;
 using System.IO;
-using System.IO.Compression;
 using System.Linq;
 using System.Threading;
 using Xunit;
@@ -21,24 +20,29 @@ namespace GarriTro.Tests
 		public readonly SettingsBackup Backup = new SettingsBackup();
 		public readonly PortalStubProcess Stub = new PortalStubProcess("utente", "segreto");
 		public readonly string Scansione;
+		public const string ComandoNetUse = "use X: /persistent:no";
+		public readonly string NetLog = Path.Combine(TestSupport.TempDir(), "NET.log");
 		internal readonly Portal Portal;
 
 		public EngineFixture()
 		{
 			Scansione = TestSupport.TempDir() + @"\Xml4Pdf";
 			Directory.CreateDirectory(Scansione);
-			Scrivi(Stub.Host, "segreto", TestSupport.Connessione, Scansione);
+			TestSupport.Zip(Path.Combine(Stub.Data, "ZipXslFattura.zip"), "xsl/FoglioStile.xsl");
+			// stubs/net/NET, on PATH through tests/run.sh, writes its arguments here.
+			Environment.SetEnvironmentVariable("NET_LOG", NetLog);
+			Scrivi(Stub.Host, "segreto", TestSupport.Connessione, Scansione, ComandoNetUse);
 			Portal = new Portal();
 			Portal.Start(null);
 			Assert.True(Stub.WaitFor(l => l.StartsWith("HUB Connected")), "the engine did not connect");
 		}
 
-		public static void Scrivi(string Host, string Password, string Connessione, string Scansione)
+		public static void Scrivi(string Host, string Password, string Connessione, string Scansione, string ComandoNetUse = "")
 		{
 			new Settings
 			{
 				Host = Host, User = "utente", Password = Encryption.EncryptString(Password), ConnessioneOracle = Connessione,
-				DirectoryScansione = Scansione, TimerPollingWeb = 1500, TimerScansioneFile = 1000
+				DirectoryScansione = Scansione, ComandoNetUse = ComandoNetUse, TimerPollingWeb = 1500, TimerScansioneFile = 1000
 			}.Save();
 		}
 
@@ -136,12 +140,18 @@ namespace GarriTro.Tests
 		{
 			string nome = Guid.NewGuid().ToString("N");
 			string zip = Path.Combine(TestSupport.TempDir(), nome + ".zip");
-			using (var z = ZipFile.Open(zip, ZipArchiveMode.Create))
-			using (var w = new StreamWriter(z.CreateEntry("xsl/" + nome + ".xsl").Open()))
-				w.Write("<xsl/>");
+			TestSupport.Zip(zip, "xsl/" + nome + ".xsl");
 			File.Move(zip, Path.Combine(F.Stub.Data, nome + ".zip"));
 			string parent = F.Scansione.Replace(@"\Xml4Pdf", "");
 			Assert.True(TestSupport.WaitUntil(() => File.Exists(Path.Combine(parent, nome + ".xsl")), 30));
+		}
+
+		[Fact]
+		public void LogonStylesheets_AreUnpackedIntoTheScanFolderParentAfterNetRunsWithItsArguments()
+		{
+			string parent = F.Scansione.Replace(@"\Xml4Pdf", "");
+			Assert.True(TestSupport.WaitUntil(() => File.Exists(Path.Combine(parent, "FoglioStile.xsl")), 20));
+			Assert.Equal(new[] { EngineFixture.ComandoNetUse }, File.ReadAllLines(F.NetLog));
 		}
 
 		[Fact]

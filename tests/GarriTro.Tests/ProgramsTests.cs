@@ -1,19 +1,43 @@
 using System;
+using System.Collections.Concurrent;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using Xunit;
 
 namespace GarriTro.Tests
 {
 	public class ProgramsTests
 	{
-		static Process Run(string Exe, string Arguments, string DataHome)
+		/// <summary>
+		/// Starts a program of bin/ as README does (MONO_PATH is what a GarriTro.exe started by
+		/// Configurazione needs); with Output, its output lines are kept there.
+		/// </summary>
+		static Process Run(string Exe, string Arguments, string DataHome, ConcurrentQueue<string> Output = null)
 		{
-			var psi = new ProcessStartInfo("mono", $"\"{Path.Combine(TestSupport.Bin, Exe)}\" {Arguments}") { UseShellExecute = false };
+			var psi = new ProcessStartInfo("mono", $"\"{Path.Combine(TestSupport.Bin, Exe)}\" {Arguments}") { UseShellExecute = false, RedirectStandardOutput = Output != null };
 			psi.EnvironmentVariables["XDG_DATA_HOME"] = DataHome;
 			psi.EnvironmentVariables["MONO_IOMAP"] = "all";
-			return Process.Start(psi);
+			psi.EnvironmentVariables["MONO_PATH"] = TestSupport.Bin;
+			Process p = Process.Start(psi);
+			if (Output != null)
+			{
+				p.OutputDataReceived += (s, e) => { if (e.Data != null) Output.Enqueue(e.Data); };
+				p.BeginOutputReadLine();
+			}
+			return p;
+		}
+
+		/// <summary>
+		/// Whether a window with this title (or one starting with it) is on the display.
+		/// </summary>
+		static bool WindowUp(string Title)
+		{
+			var p = Process.Start(new ProcessStartInfo("xwininfo", "-root -tree") { UseShellExecute = false, RedirectStandardOutput = true });
+			string tree = p.StandardOutput.ReadToEnd();
+			p.WaitForExit();
+			return tree.Contains("\"" + Title);
 		}
 
 		static string Create(string Folder, string Name, int DaysOld)
@@ -68,13 +92,50 @@ namespace GarriTro.Tests
 		{
 			var p = Run("Configurazione.exe", "", TestSupport.TempDir());
 			Assert.True(p.WaitForExit(30000));
+			string launched = TestSupport.Bin + "\\GarriTro.exe /config";
 			Process started = null;
-			Assert.True(TestSupport.WaitUntil(() =>
+			Assert.True(TestSupport.WaitUntil(() => (started = Process.GetProcesses().FirstOrDefault(x => CommandLine(x).Contains(launched))) != null, 20));
+			try
 			{
-				started = Process.GetProcesses().FirstOrDefault(x => CommandLine(x).Contains("GarriTro.exe") && CommandLine(x).Contains("/config"));
-				return started != null;
-			}, 20));
-			started.Kill();
+				Assert.True(TestSupport.WaitUntil(() => WindowUp("GarriTro - Configurazione"), 30), "the settings window did not open");
+				Thread.Sleep(3000);
+				Assert.Contains(launched, CommandLine(started));
+			}
+			finally { if (!started.HasExited) started.Kill(); }
+		}
+
+		[Fact]
+		public void SecondGarriTroStart_EndsAndTheFirstIsToldAndStaysUp()
+		{
+			var output = new ConcurrentQueue<string>();
+			var first = Run("GarriTro.exe", "/config", TestSupport.TempDir(), output);
+			try
+			{
+				Assert.True(TestSupport.WaitUntil(() => WindowUp("GarriTro - Configurazione"), 30));
+				var second = Run("GarriTro.exe", "/config", TestSupport.TempDir());
+				Assert.True(second.WaitForExit(30000));
+				Assert.True(TestSupport.WaitUntil(() => output.Any(l => l.EndsWith("GarriTro OnStartupNextInstance")), 10));
+				Assert.False(first.HasExited);
+			}
+			finally { first.Kill(); }
+		}
+
+		[Fact]
+		public void PRIRORIOAttach_OpensItsWindowSignsInAndConnectsToTheHub()
+		{
+			using (new SettingsBackup())
+			using (var stub = new PortalStubProcess("utente", "segreto"))
+			{
+				EngineFixture.Scrivi(stub.Host, "segreto", "", TestSupport.TempDir());
+				var p = Run("PRIRORIOAttach.exe", "", TestSupport.TempDir());
+				try
+				{
+					Assert.True(TestSupport.WaitUntil(() => WindowUp("PRIRORIOAttach - Debug"), 30));
+					Assert.True(stub.WaitFor(l => l.Contains("/LoginService/Logon")));
+					Assert.True(stub.WaitFor(l => l.StartsWith("HUB Connected")));
+				}
+				finally { p.Kill(); }
+			}
 		}
 
 		static string CommandLine(Process P)

@@ -4,6 +4,7 @@ using System;
 using System.Collections.Concurrent;
 using System.Diagnostics;
 using System.IO;
+using System.IO.Compression;
 using System.Linq;
 using System.Threading;
 using Xunit;
@@ -39,14 +40,14 @@ namespace GarriTro.Tests
 		}
 
 		/// <summary>
-		/// Adds an ARKNFD row still to process under a new file name, and gives the name.
+		/// Adds an ARKNFD row (still to process unless Stato is 9) under a new file name, and gives the name.
 		/// </summary>
-		public static string NuovoArknfd()
+		public static string NuovoArknfd(int Stato = 0)
 		{
 			string nome = "IT01234567890_" + Guid.NewGuid().ToString("N").Substring(0, 8) + ".xml";
 			using (var db = Db())
 			{
-				db.ARKNFD.Add(new ARKNFD { NOMEFILENFD = nome, STATOINTERMEDIARIONFD = "rice" });
+				db.ARKNFD.Add(new ARKNFD { NOMEFILENFD = nome, STATOINTERMEDIARIONFD = "rice", STATOELABORAZIONENFD = Stato });
 				db.SaveChanges();
 			}
 			return nome;
@@ -68,6 +69,16 @@ namespace GarriTro.Tests
 				Thread.Sleep(250);
 			}
 			return false;
+		}
+
+		/// <summary>
+		/// Writes a zip holding one small file under the given entry name.
+		/// </summary>
+		public static void Zip(string Path, string Entry)
+		{
+			using (var z = ZipFile.Open(Path, ZipArchiveMode.Create))
+			using (var w = new StreamWriter(z.CreateEntry(Entry).Open()))
+				w.Write("<xsl/>");
 		}
 
 		public static int FreePort()
