@@ -101,7 +101,7 @@ namespace GarriTro.Tests
 				Thread.Sleep(3000);
 				Assert.Contains(launched, CommandLine(started));
 			}
-			finally { if (!started.HasExited) started.Kill(); }
+			finally { Stop(started); }
 		}
 
 		[Fact]
@@ -117,7 +117,7 @@ namespace GarriTro.Tests
 				Assert.True(TestSupport.WaitUntil(() => output.Any(l => l.EndsWith("GarriTro OnStartupNextInstance")), 10));
 				Assert.False(first.HasExited);
 			}
-			finally { first.Kill(); }
+			finally { Stop(first); }
 		}
 
 		[Fact]
@@ -134,8 +134,17 @@ namespace GarriTro.Tests
 					Assert.True(stub.WaitFor(l => l.Contains("/LoginService/Logon")));
 					Assert.True(stub.WaitFor(l => l.StartsWith("HUB Connected")));
 				}
-				finally { p.Kill(); }
+				finally { Stop(p); }
 			}
+		}
+
+		/// <summary>
+		/// Kills a process that the test started and waits until it is gone, window and all.
+		/// </summary>
+		static void Stop(Process P)
+		{
+			try { P.Kill(); } catch { }
+			TestSupport.WaitUntil(() => CommandLine(P) == "", 10);
 		}
 
 		static string CommandLine(Process P)
