@@ -10,6 +10,8 @@ namespace GarriTro.Tests
 {
 	public class ProgramsTests
 	{
+		const string SettingsTitle = "GarriTro - Configurazione";
+
 		/// <summary>
 		/// Starts a program of bin/ as README does (MONO_PATH is what a GarriTro.exe started by
 		/// Configurazione needs); with Output, its output lines are kept there.
@@ -30,15 +32,20 @@ namespace GarriTro.Tests
 		}
 
 		/// <summary>
-		/// Whether a window with this title (or one starting with it) is on the display.
+		/// How many windows whose title starts with Title are on the display.
 		/// </summary>
-		static bool WindowUp(string Title)
+		static int Windows(string Title)
 		{
 			var p = Process.Start(new ProcessStartInfo("xwininfo", "-root -tree") { UseShellExecute = false, RedirectStandardOutput = true });
-			string tree = p.StandardOutput.ReadToEnd();
+			string[] tree = p.StandardOutput.ReadToEnd().Split('\n');
 			p.WaitForExit();
-			return tree.Contains("\"" + Title);
+			return tree.Count(l => l.Contains("\"" + Title));
 		}
+
+		/// <summary>
+		/// Waits until one more window with that title than Before is on the display.
+		/// </summary>
+		static bool NewWindow(string Title, int Before) => TestSupport.WaitUntil(() => Windows(Title) > Before, 30);
 
 		static string Create(string Folder, string Name, int DaysOld)
 		{
@@ -90,14 +97,16 @@ namespace GarriTro.Tests
 		[Fact]
 		public void Configurazione_StartsGarriTroConfigBesideItself()
 		{
+			string launched = TestSupport.Bin + "\\GarriTro.exe /config";
+			var before = Process.GetProcesses().Where(x => CommandLine(x).Contains(launched)).Select(x => x.Id).ToList();
+			int windows = Windows(SettingsTitle);
 			var p = Run("Configurazione.exe", "", TestSupport.TempDir());
 			Assert.True(p.WaitForExit(30000));
-			string launched = TestSupport.Bin + "\\GarriTro.exe /config";
 			Process started = null;
-			Assert.True(TestSupport.WaitUntil(() => (started = Process.GetProcesses().FirstOrDefault(x => CommandLine(x).Contains(launched))) != null, 20));
+			Assert.True(TestSupport.WaitUntil(() => (started = Process.GetProcesses().FirstOrDefault(x => CommandLine(x).Contains(launched) && !before.Contains(x.Id))) != null, 20));
 			try
 			{
-				Assert.True(TestSupport.WaitUntil(() => WindowUp("GarriTro - Configurazione"), 30), "the settings window did not open");
+				Assert.True(NewWindow(SettingsTitle, windows), "the settings window did not open");
 				Thread.Sleep(3000);
 				Assert.Contains(launched, CommandLine(started));
 			}
@@ -107,17 +116,23 @@ namespace GarriTro.Tests
 		[Fact]
 		public void SecondGarriTroStart_EndsAndTheFirstIsToldAndStaysUp()
 		{
+			int windows = Windows(SettingsTitle);
 			var output = new ConcurrentQueue<string>();
 			var first = Run("GarriTro.exe", "/config", TestSupport.TempDir(), output);
+			Process second = null;
 			try
 			{
-				Assert.True(TestSupport.WaitUntil(() => WindowUp("GarriTro - Configurazione"), 30));
-				var second = Run("GarriTro.exe", "/config", TestSupport.TempDir());
+				Assert.True(NewWindow(SettingsTitle, windows));
+				second = Run("GarriTro.exe", "/config", TestSupport.TempDir());
 				Assert.True(second.WaitForExit(30000));
 				Assert.True(TestSupport.WaitUntil(() => output.Any(l => l.EndsWith("GarriTro OnStartupNextInstance")), 10));
 				Assert.False(first.HasExited);
 			}
-			finally { Stop(first); }
+			finally
+			{
+				Stop(first);
+				if (second != null) Stop(second);
+			}
 		}
 
 		[Fact]
@@ -127,10 +142,11 @@ namespace GarriTro.Tests
 			using (var stub = new PortalStubProcess("utente", "segreto"))
 			{
 				EngineFixture.Scrivi(stub.Host, "segreto", "", TestSupport.TempDir());
+				int windows = Windows("PRIRORIOAttach - Debug");
 				var p = Run("PRIRORIOAttach.exe", "", TestSupport.TempDir());
 				try
 				{
-					Assert.True(TestSupport.WaitUntil(() => WindowUp("PRIRORIOAttach - Debug"), 30));
+					Assert.True(NewWindow("PRIRORIOAttach - Debug", windows));
 					Assert.True(stub.WaitFor(l => l.Contains("/LoginService/Logon")));
 					Assert.True(stub.WaitFor(l => l.StartsWith("HUB Connected")));
 				}

@@ -1,5 +1,6 @@
 using PRIRORIO.Service;
 using PRIRORIO.Service.Code;
+using System;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -15,12 +16,20 @@ namespace GarriTro.Tests
 	{
 		static T Controllo<T>(frmSettings Form, string Nome) => (T)typeof(frmSettings).GetField(Nome, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(Form);
 
-		static frmSettings Apri()
+		/// <summary>
+		/// Runs Test on a shown frmSettings, then closes it and lets its window leave the display.
+		/// </summary>
+		static void ConFinestra(Action<frmSettings> Test)
 		{
 			var form = new frmSettings();
 			form.Show();
 			Application.DoEvents();
-			return form;
+			try { Test(form); }
+			finally
+			{
+				form.Dispose();
+				Application.DoEvents();
+			}
 		}
 
 		/// <summary>
@@ -60,7 +69,7 @@ namespace GarriTro.Tests
 			using (var stub = new PortalStubProcess("utente", "segreto"))
 			{
 				File.Delete(Settings.FileName);
-				using (var form = Apri())
+				ConFinestra(form =>
 				{
 					Login(form, stub.Host, "sbagliata");
 					Assert.Equal("Nome utente e/o password errati", Clicca(form, "btnLoadConfig"));
@@ -75,7 +84,7 @@ namespace GarriTro.Tests
 					Assert.DoesNotContain("segreto", File.ReadAllText(Settings.FileName));
 					Assert.Equal("segreto", Encryption.DecryptString(letti.Password));
 					Assert.True(BradarenVisibile(form));
-				}
+				});
 			}
 		}
 
@@ -84,7 +93,7 @@ namespace GarriTro.Tests
 		{
 			using (new SettingsBackup())
 			using (var stub = new PortalStubProcess("utente", "segreto"))
-			using (var form = Apri())
+			ConFinestra(form =>
 			{
 				Login(form, stub.Host, "segreto");
 				Clicca(form, "btnLoadConfig");
@@ -106,7 +115,7 @@ namespace GarriTro.Tests
 
 				Controllo<TextBox>(form, "txtConnessioneOracle").Text = "server=127.0.0.1;port=1;database=bradaren;uid=bradaren;pwd=bradaren";
 				Assert.DoesNotContain("Numero record", Clicca(form, "btnTestOracle"));
-			}
+			});
 		}
 	}
 }
