@@ -22,7 +22,9 @@ namespace PRIRORIO.Attach
         static void Main()
         {
 
+#if DEBUG
             Debug = true;
+#endif
 
             // Switches are matched as lowercase substrings of the whole command line, so the first
             // matching branch wins in the order written.

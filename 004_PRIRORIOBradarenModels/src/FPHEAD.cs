@@ -232,7 +232,7 @@ namespace PRIRORIO.BradarenModels
             // (2), REA number (20), sole-shareholder flag (2), liquidation state (2). Reading back
             // by position depends on this order and these widths, so both must stay in step with
             // any consumer.
-            entity.LIBERO1HEAD = Funzioni.FixLength_PadLeft(myXmlNode.SelectSingleNode("FatturaElettronicaHeader/CedentePrestatore/DatiAnagrafici/RegimeFiscale")?.InnerText, 4, ' ');
+            entity.LIBERO1HEAD = Funzioni.FixLength_PadLeft(myXmlNode.SelectSingleNode("FatturaElettronicaHeader/CedentePrestatore/RegimeFiscale")?.InnerText, 4, ' ');
             entity.LIBERO1HEAD += Funzioni.FixLength_PadLeft(myXmlNode.SelectSingleNode("FatturaElettronicaHeader/CedentePrestatore/IscrizioneREA/Ufficio")?.InnerText, 2, ' ');
             entity.LIBERO1HEAD += Funzioni.FixLength_PadLeft(myXmlNode.SelectSingleNode("FatturaElettronicaHeader/CedentePrestatore/IscrizioneREA/NumeroREA")?.InnerText, 20, ' ');
             entity.LIBERO1HEAD += Funzioni.FixLength_PadLeft(myXmlNode.SelectSingleNode("FatturaElettronicaHeader/CedentePrestatore/IscrizioneREA/SocioUnico")?.InnerText, 2, ' ');

@@ -184,7 +184,7 @@ namespace PRIRORIO.BradarenModels
                 entity.ARROTOINDIIVA = Convert.ToDecimal(node.SelectSingleNode("Arrotondamento")?.InnerText, System.Globalization.CultureInfo.InvariantCulture);
                 entity.IMPONIBILEIIVA = Convert.ToDecimal(node.SelectSingleNode("ImponibileImporto").InnerText, System.Globalization.CultureInfo.InvariantCulture);
                 entity.IMPOSTAIIVA = Convert.ToDecimal(node.SelectSingleNode("Imposta").InnerText, System.Globalization.CultureInfo.InvariantCulture);
-                entity.ESIGIBILITAIIVA = ToValidString(node.SelectSingleNode("EsigibilitaIva")?.InnerText, Db.GetMaxLength(cstTableName, () => entity.ESIGIBILITAIIVA));
+                entity.ESIGIBILITAIIVA = ToValidString(node.SelectSingleNode("EsigibilitaIVA")?.InnerText, Db.GetMaxLength(cstTableName, () => entity.ESIGIBILITAIIVA));
                 entity.VENTIIIVA = ToValidString(node.SelectSingleNode("Natura")?.InnerText, 5);
 
                 string TipoDocumento = root.SelectSingleNode("FatturaElettronicaBody/DatiGenerali/DatiGeneraliDocumento/TipoDocumento").InnerText;

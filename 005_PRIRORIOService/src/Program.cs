@@ -28,9 +28,11 @@ namespace PRIRORIO.Service
 				);
 				#endregion
 
-				// Debug is forced on here, so the GUI branch always wins and the /i, /u, /start,
-				// /stop and service branches below are never reached.
+				// A Debug build always opens the GUI; a Release build runs the /i, /u, /start,
+				// /stop and service branches below.
+#if DEBUG
 				Debug = true;
+#endif
 				// The switches are matched as substrings of the lowered command line, so the order
 				// of the branches matters: "/i" or "/u" anywhere in the text would also match
 				// longer switches tested after them.
@@ -220,6 +222,7 @@ namespace PRIRORIO.Service
 					}
 				}
 				catch { }
+				finally { process.Dispose(); }
 			return appRunning > 0;
 		}
 	}

@@ -59,19 +59,21 @@ namespace PRIRORIO.Service
 
             btnSalvaLogin.Enabled = false;
 
+            HttpWebResponse response = null;
             try
             {
                 mSettings.Host = txtHost.Text;
                 mSettings.User = txtUsername.Text;
                 mSettings.Password = Encryption.EncryptString(txtPassword.Text);
 
-                var url = mSettings.Host + "/Services/LoginService/Verify?Username=" + mSettings.UserBase64() + "&Password=" + mSettings.PasswordBase64();
+                var url = mSettings.Host + "/Services/LoginService/Verify";
 
                 HttpWebRequest request = WebRequest.Create(url) as HttpWebRequest;
                 request.AllowWriteStreamBuffering = true;
                 request.CookieContainer = mCookieContainer;
+                mSettings.ScriviCredenziali(request);
 
-                HttpWebResponse response = (HttpWebResponse)request.GetResponse();
+                response = (HttpWebResponse)request.GetResponse();
 
                 int ContentLenght = Convert.ToInt32(response.ContentLength);
                 if (ContentLenght > 0)
@@ -97,12 +99,14 @@ namespace PRIRORIO.Service
                 {
                     MessageBox.Show("Errore di connessione", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Stop);
                 }
-
-                response.Close();
             }
             catch (Exception ex)
             {
                 MessageBox.Show(Funzioni.ErrorMessage(ex), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Stop);
+            }
+            finally
+            {
+                response?.Close();
             }
         }
 
@@ -139,7 +143,7 @@ namespace PRIRORIO.Service
 
         public void btnDebugStop_Click(object sender, EventArgs e)
         {
-            mPortal.Stop();
+            mPortal?.Stop();
             mPortal = null;
         }
 
@@ -179,7 +183,7 @@ namespace PRIRORIO.Service
         {
             try
             {
-                var serviceController = new ServiceController("GarriTro");
+                using (var serviceController = new ServiceController("GarriTro"))
                 if (serviceController != null)
                 {
                     serviceController.Start();
@@ -196,7 +200,7 @@ namespace PRIRORIO.Service
         {
             try
             {
-                var serviceController = new ServiceController("GarriTro");
+                using (var serviceController = new ServiceController("GarriTro"))
                 if (serviceController != null)
                 {
                     serviceController.Stop();

@@ -94,7 +94,8 @@ namespace PortalStub
 
 		static object Handle(IOwinContext c, string Body)
 		{
-			string q(string k) => c.Request.Query[k];
+			// The credentials come in a form body; the other values in the query string.
+			string q(string k) => c.Request.Query[k] ?? Microsoft.Owin.Helpers.WebHelpers.ParseForm(Body)[k];
 			string b64(string k) { try { return Encoding.UTF8.GetString(Convert.FromBase64String(q(k) ?? "")); } catch { return ""; } }
 			string session = c.Request.Cookies["SessionID"];
 			bool signed = session != null && Sessions.ContainsKey(session);

@@ -50,6 +50,7 @@ namespace GarriTro.Tests
 				Assert.Equal(new[] { 22.00m, 10.00m }, iva.Select(m => m.ALIQUOTAIIVA));
 				Assert.Equal(new[] { 100.00m, 50.00m }, iva.Select(m => m.IMPONIBILEIIVA));
 				Assert.Equal(new[] { 22.00m, 5.00m }, iva.Select(m => m.IMPOSTAIIVA));
+				Assert.Equal("I", iva[0].ESIGIBILITAIIVA);
 
 				var scad = db.FPSCAD.Where(m => m.IDHEADSCAD == id).OrderBy(m => m.DATASCADENZAPAGSCAD).ToList();
 				Assert.Equal(new[] { 100.00m, 77.00m }, scad.Select(m => m.IMPORTOPAGSCAD));
@@ -89,6 +90,7 @@ namespace GarriTro.Tests
 				Assert.Equal(132.40m, head.IMPORTODOCHEAD);
 				Assert.Equal("09876543210", head.CODICECESSHEAD);
 				Assert.Equal("Bar Esempio", head.DENOMINAZIONEHEAD);
+				Assert.StartsWith("RF01", head.LIBERO1HEAD);
 
 				var iva = db.FPIIVA.Where(m => m.IDHEADIIVA == id).OrderByDescending(m => m.ALIQUOTAIIVA).ToList();
 				Assert.Equal(new[] { 22.00m, 4.00m }, iva.Select(m => m.ALIQUOTAIIVA));

@@ -208,6 +208,7 @@ namespace GarriTro.Tests
 				try
 				{
 					Assert.True(stub.WaitFor(l => l.Contains("/LoginService/Logon"), 30));
+					Assert.StartsWith("POST /LoginService/Logon?Version=", stub.Output.First(l => l.Contains("/LoginService/Logon")));
 					Thread.Sleep(2000);
 					Assert.False(portal.Signed);
 					Assert.DoesNotContain(stub.Output, l => l.StartsWith("HUB Connected") || l.Contains("/Pis/"));

@@ -132,6 +132,28 @@ namespace GarriTro.Tests
 		}
 
 		[Fact]
+		public void AddBradarenEntities_ARejectedDocumentDoesNotStopTheOnesAfterIt()
+		{
+			using (var portale = new Ascoltatore())
+			{
+				var sdp = new SyncDocumentiPassivi(new Settings { Host = portale.Host, ConnessioneOracle = TestSupport.Connessione }, new CookieContainer(), null);
+				sdp.Start();
+				var rifiutato = TestSupport.Documento(TestSupport.Xml("fpr12.xml").Replace(">TD01<", ">TD01X<"));
+				var buono = TestSupport.Documento(TestSupport.Xml("fpr12.xml"));
+				sdp.AddBradarenEntities(new ConcurrentQueue<DocumentoPassivo>(new[] { rifiutato, buono }));
+				sdp.Stop();
+
+				string id = buono.Documento_id.ToString(), idRifiutato = rifiutato.Documento_id.ToString();
+				using (var db = TestSupport.Db())
+				{
+					Assert.True(db.FPHEAD.Any(m => m.IDHEAD == id));
+					Assert.False(db.FPHEAD.Any(m => m.IDHEAD == idRifiutato));
+				}
+				Assert.Equal(new[] { "/Services/Pis/DocumentoPassivoArchiviato \"" + id + "\"" }, portale.Bodies.ToArray());
+			}
+		}
+
+		[Fact]
 		public void SyncDocumentiAttivi_UpdatesTheArknfdRowAndReportsIt()
 		{
 			string nome = TestSupport.NuovoArknfd();

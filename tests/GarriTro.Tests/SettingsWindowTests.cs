@@ -84,6 +84,7 @@ namespace GarriTro.Tests
 					Assert.DoesNotContain("segreto", File.ReadAllText(Settings.FileName));
 					Assert.Equal("segreto", Encryption.DecryptString(letti.Password));
 					Assert.True(BradarenVisibile(form));
+					Assert.Equal(2, stub.Output.Count(l => l.StartsWith("POST /LoginService/Verify Username=")));
 				});
 			}
 		}

@@ -45,18 +45,18 @@ Public Class WebUpdateTests
         Return l
     End Function
 
-    Private Shared Sub Pubblica(ByVal Versione As String)
+    Private Shared Sub Pubblica(ByVal Versione As String, Optional ByVal Dimensione As Integer = 4096)
         For Each f As String In Directory.GetFiles(Cartella)
             IO.File.Delete(f)
         Next
         If Versione Is Nothing Then Return
         IO.File.WriteAllText(Path.Combine(Cartella, "adpupdate.xml"), "<?xml version=""1.0""?><!-- versione --><update><versione><garritroupdate.zip>" & Versione & "</garritroupdate.zip></versione></update>")
-        Zip(Path.Combine(Cartella, "garritroupdate.zip"), "bin/GarriTro.msi")
-        Zip(Path.Combine(Cartella, "adpupd.zip"), "Setup/PRIRORIOUpdate.exe")
+        Zip(Path.Combine(Cartella, "garritroupdate.zip"), "bin/GarriTro.msi", Dimensione)
+        Zip(Path.Combine(Cartella, "adpupd.zip"), "Setup/PRIRORIOUpdate.exe", Dimensione)
     End Sub
 
-    Private Shared Sub Zip(ByVal File As String, ByVal Voce As String)
-        Dim dati(4095) As Byte
+    Private Shared Sub Zip(ByVal File As String, ByVal Voce As String, ByVal Dimensione As Integer)
+        Dim dati(Dimensione - 1) As Byte
         Call New Random(Voce.Length).NextBytes(dati)
         Using z As ZipArchive = ZipFile.Open(File, ZipArchiveMode.Create)
             Using s As Stream = z.CreateEntry(Voce).Open()
@@ -66,10 +66,11 @@ Public Class WebUpdateTests
     End Sub
 
     ''' <summary>
-    ''' Runs modGenerale.CheckUpdate on a UI thread of its own and gives the activities the
-    ''' handler saw, up to the final Idle, and the form's message.
+    ''' Runs modGenerale.CheckUpdate (or Avvia) on a UI thread of its own and gives the activities
+    ''' the handler saw, up to the first Idle, and the form's message.
     ''' </summary>
-    Private Shared Function Aggiorna(ByRef Messaggio As String) As List(Of frmWebUpdate.enmAttivitaWebUpdate)
+    Private Shared Function Aggiorna(ByRef Messaggio As String, Optional ByVal Avvia As Func(Of frmWebUpdate.Change_Attivita_Handler, frmWebUpdate) = Nothing) As List(Of frmWebUpdate.enmAttivitaWebUpdate)
+        If Avvia Is Nothing Then Avvia = AddressOf modGenerale.CheckUpdate
         Dim attivita As New ConcurrentQueue(Of frmWebUpdate.enmAttivitaWebUpdate)
         Dim form As frmWebUpdate = Nothing
         Dim fine As New ManualResetEventSlim()
@@ -78,7 +79,7 @@ Public Class WebUpdateTests
                 Dim host As New Form With {.ShowInTaskbar = False}
                 AddHandler host.Shown,
                     Sub()
-                        form = modGenerale.CheckUpdate(
+                        form = Avvia(
                             Sub(sender, a)
                                 attivita.Enqueue(a)
                                 If a = frmWebUpdate.enmAttivitaWebUpdate.Idle Then fine.Set()
@@ -109,6 +110,10 @@ Public Class WebUpdateTests
         Dim aggiornamento As String = Path.Combine(PercorsoLavoro, "Aggiornamento")
         Assert.Equal(4096, New FileInfo(Path.Combine(aggiornamento, "GarriTro.msi")).Length)
         Assert.True(IO.File.Exists(Path.Combine(aggiornamento, "Setup", "PRIRORIOUpdate.exe")))
+
+        Pubblica("0001.0002.0000.0000", 16)
+        Aggiorna(messaggio)
+        Assert.Equal("Aggiornamento completato", messaggio)
     End Sub
 
     <Fact>
@@ -122,6 +127,11 @@ Public Class WebUpdateTests
         Assert.Equal(New frmWebUpdate.enmAttivitaWebUpdate() {frmWebUpdate.enmAttivitaWebUpdate.CfgAppDownloading, frmWebUpdate.enmAttivitaWebUpdate.Idle}, attivita.ToArray())
         Assert.Equal("Nessun aggiornamento disponibile", messaggio)
         Assert.False(IO.File.Exists(Path.Combine(PercorsoLavoro, "Download", "garritroupdate.zip")))
+
+        Pubblica("1.0.0.0")
+        Aggiorna(messaggio)
+        Assert.Equal("Nessun aggiornamento disponibile", messaggio)
+        Assert.False(IO.File.Exists(Path.Combine(PercorsoLavoro, "Download", "garritroupdate.zip")))
     End Sub
 
     <Fact>
@@ -132,6 +142,27 @@ Public Class WebUpdateTests
 
         Assert.Equal("Download non riuscito", messaggio)
         Assert.DoesNotContain(frmWebUpdate.enmAttivitaWebUpdate.AppDownloading, attivita)
+
+        Aggiorna(messaggio,
+            Function(Gestore)
+                Dim form As New frmWebUpdate()
+                AddHandler form.Change_Attivita, Gestore
+                form.Show()
+                form.BeginInvoke(New Action(AddressOf form.CheckUpdate))
+                Return form
+            End Function)
+        Assert.Equal("Download non riuscito", messaggio)
+
+        Pubblica("0001.0001.0000.0000")
+        Dim ingombro As String = Path.Combine(PercorsoLavoro, "Download", "adpupdate.xml")
+        IO.File.Delete(ingombro)
+        Directory.CreateDirectory(ingombro)
+        Try
+            Aggiorna(messaggio)
+            Assert.Equal("Download non riuscito", messaggio)
+        Finally
+            Directory.Delete(ingombro)
+        End Try
     End Sub
 
     <Fact>

@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Net;
 using System.Text;
 using System.Xml.Linq;
 
@@ -72,6 +73,21 @@ namespace PRIRORIO.Service.Code
 		public string PasswordBase64()
 		{
 			return Convert.ToBase64String(Encoding.UTF8.GetBytes(Encryption.DecryptString(Password)));
+		}
+
+		/// <summary>
+		/// Posts user and password, base64, as a form body, so that they stay out of the URL.
+		/// </summary>
+		public void ScriviCredenziali(HttpWebRequest Request)
+		{
+			byte[] body = Encoding.UTF8.GetBytes("Username=" + Uri.EscapeDataString(UserBase64()) + "&Password=" + Uri.EscapeDataString(PasswordBase64()));
+			Request.Method = "POST";
+			Request.ContentType = "application/x-www-form-urlencoded";
+			Request.ContentLength = body.Length;
+			using (Stream requestStream = Request.GetRequestStream())
+			{
+				requestStream.Write(body, 0, body.Length);
+			}
 		}
 
 		public bool OracleActive()

@@ -13,6 +13,7 @@ using System.Net.Http;
 using System.ServiceProcess;
 using System.Text;
 using System.Threading;
+using System.Threading.Tasks;
 using System.Timers;
 
 namespace PRIRORIO.Service.Models
@@ -286,19 +287,18 @@ namespace PRIRORIO.Service.Models
             try
             {
                 string host = mSettings.Host;
-                string username = mSettings.UserBase64();
-                string password = mSettings.PasswordBase64();
                 bool oracle = mSettings.OracleActive();
 
                 string version = modGenerale.VersioneCorrente;
                 version = Convert.ToBase64String(Encoding.UTF8.GetBytes(version));
 
-                string url = Uri.EscapeUriString($"{host}/Services/LoginService/Logon?Username={username}&Password={password}&Version={version}&Oracle={oracle}&_dc={Guid.NewGuid().ToString()}");
+                string url = Uri.EscapeUriString($"{host}/Services/LoginService/Logon?Version={version}&Oracle={oracle}&_dc={Guid.NewGuid().ToString()}");
                 CookieContainer = new CookieContainer();
                 HttpWebRequest wRequest = (HttpWebRequest)WebRequest.Create(url);
                 wRequest.Timeout = 5000;
                 wRequest.AllowWriteStreamBuffering = true;
                 wRequest.CookieContainer = mCookieContainer;
+                mSettings.ScriviCredenziali(wRequest);
 
                 // Lettura risposta
                 MemoryStream potatoStream = new MemoryStream();
@@ -405,7 +405,7 @@ namespace PRIRORIO.Service.Models
 
             try
             {
-                mHubConnection.Start();
+                mHubConnection.Start().ContinueWith(t => Global.SystemLog.WriteEntry("Portal_ConnectAsync: Unable to connect to server: " + Funzioni.ErrorMessage(t.Exception.GetBaseException()), EventLogEntryType.Error), TaskContinuationOptions.OnlyOnFaulted);
             }
             catch (HttpRequestException)
             {
@@ -542,12 +542,12 @@ namespace PRIRORIO.Service.Models
                     // Write content to the stream.
                     mRqst.Write(mStream.ToArray(), 0, (int)mStream.Length);
 
+                    // Close stream.
+                    mRqst.Close();
+
                     // Lettura risposta
                     using (HttpWebResponse wResponse = (HttpWebResponse)wRequest.GetResponse())
                     {
-                        // Close stream.
-                        mRqst.Close();
-
                         int len = Convert.ToInt32(wResponse.ContentLength);
                         if (len > 0)
                         {
@@ -580,13 +580,14 @@ namespace PRIRORIO.Service.Models
 
         private void VerifySession()
         {
+            HttpWebResponse wResponse = null;
             try
             {
                 string url = mSettings.Host + "/Services/LoginService/SessionIsValid";
                 HttpWebRequest wRequest = (HttpWebRequest)WebRequest.Create(url);
                 wRequest.AllowWriteStreamBuffering = true;
                 wRequest.CookieContainer = mCookieContainer;
-                HttpWebResponse wResponse = (HttpWebResponse)wRequest.GetResponse();
+                wResponse = (HttpWebResponse)wRequest.GetResponse();
                 int len = Convert.ToInt32(wResponse.ContentLength);
                 if (len > 0)
                 {
@@ -621,11 +622,14 @@ namespace PRIRORIO.Service.Models
                 {
                     Signed = false;
                 }
-                wResponse.Close();
             }
             catch
             {
                 Signed = false;
+            }
+            finally
+            {
+                wResponse?.Close();
             }
         }
 

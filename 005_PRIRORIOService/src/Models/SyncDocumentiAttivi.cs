@@ -139,10 +139,8 @@ namespace PRIRORIO.Service.Models
 					using (OracleBradarenEntities db = new OracleBradarenEntities(mSettings.ConnessioneOracle))
 					{
 						SdiDocumentoAttivo documentoAttivo;
-						while (DocumentiAttivi.TryDequeue(out documentoAttivo))
+						while (mEnabled && DocumentiAttivi.TryDequeue(out documentoAttivo))
 						{
-							if (!mEnabled) break;
-
 							try
 							{
 								string nomeFile = documentoAttivo.NomeFile;

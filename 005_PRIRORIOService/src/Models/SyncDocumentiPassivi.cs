@@ -30,8 +30,8 @@ namespace PRIRORIO.Service.Models
 		private const int mPausaThread = 5;
 		private string mSessionId = string.Empty;
 		/// <summary>
-		/// This value lies far in the past, so the first TimerInterval read returns the 150 ms
-		/// minimum.
+		/// This value lies far in the past, so a TimerInterval read before the first run returns the
+		/// 150 ms minimum.
 		/// </summary>
 		private DateTime mLastRunning = new DateTime(2000, 1, 1);
 		private CookieContainer mCookieContainer;
@@ -146,6 +146,8 @@ namespace PRIRORIO.Service.Models
 			if (!mEnabled)
 				return;
 
+			mLastRunning = DateTime.Now;
+
 			try
 			{
                 try
@@ -169,7 +171,6 @@ namespace PRIRORIO.Service.Models
 			}
 			finally
 			{
-				mLastRunning = DateTime.Now;
 				mTimer.Enabled = mEnabled;
 			}
 		}
@@ -351,10 +352,9 @@ namespace PRIRORIO.Service.Models
 					{
 
 					Shared.DocumentoPassivo documentoPassivo;
-					while (DocumentiPassivi.TryDequeue(out documentoPassivo))
+					// On Stop, the loop exits and leaves the remaining items in the queue.
+					while (mEnabled && DocumentiPassivi.TryDequeue(out documentoPassivo))
 					{
-						// On Stop, the loop exits and leaves the remaining items in the queue.
-						if (!mEnabled) break;
 
 						//se non esiste un documento con la stessa chiave
 						FPHEAD fpHead = db.FPHEAD.FirstOrDefault(m => m.KEYHEAD == documentoPassivo.Documento_key);
@@ -393,6 +393,8 @@ namespace PRIRORIO.Service.Models
 								{
 									SystemLog.WriteEntry("Exception SyncDocumentiPassivi AddBradarenEntities: " + Funzioni.ErrorMessage(ex), EventLogEntryType.Error);
 									transaction.Rollback();
+									foreach (var entry in db.ChangeTracker.Entries().Where(m => m.State == EntityState.Added).ToList())
+										entry.State = EntityState.Detached;
 								}
 							}
 						}
@@ -423,10 +425,8 @@ namespace PRIRORIO.Service.Models
 		public void ArchiviaDocumentiBradarenVecchio(ConcurrentQueue<Shared.DocumentoPassivo> DocumentiPassivi)
 		{
 			Shared.DocumentoPassivo documentoPassivo;
-			while (DocumentiPassivi.TryDequeue(out documentoPassivo))
+			while (mEnabled && DocumentiPassivi.TryDequeue(out documentoPassivo))
 			{
-				if (!mEnabled) return;
-
 				DocumentoArchiviato(documentoPassivo.Documento_id);
 			}
 		}

@@ -155,10 +155,10 @@ Public Module WI
 
         Try
 
-            ' The patch is always copied into the install source first. Any failure, including the
-            ' copy, returns False with no message.
+            ' The patch is copied into the install source first, unless it already sits there. Any
+            ' failure, including the copy, returns False with no message.
             Dim MsiPath As String = GetMWIInstalledProductInstallSource(InstalledProductName, UpdateCode) & "\" & Path.GetFileName(PackagePath)
-            File.Copy(PackagePath, MsiPath, True)
+            If MsiPath <> PackagePath Then File.Copy(PackagePath, MsiPath, True)
 
             Dim MWI As WindowsInstaller.Installer = CreateObject("WindowsInstaller.Installer")
             ' Imposta UI level  

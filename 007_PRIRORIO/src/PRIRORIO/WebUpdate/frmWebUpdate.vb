@@ -97,7 +97,15 @@ Partial Public Class frmWebUpdate
         If Length > 0 Then
             mintContentLength = CInt(Length / 1024) + 1
             Call DisplayBar(0)
-            Call Download(My.Settings.URLAggiornamenti & "adpupdate.xml?dc=" & Environment.TickCount.ToString(), My.ApplicationSetting.DirectoryDownload & "\adpupdate.xml")
+            Try
+                Call Download(My.Settings.URLAggiornamenti & "adpupdate.xml?dc=" & Environment.TickCount.ToString(), My.ApplicationSetting.DirectoryDownload & "\adpupdate.xml")
+            Catch ex As Exception
+                If mobjStream IsNot Nothing Then mobjStream.Close()
+                mobjWebClient.Dispose()
+                Call CheckUpdateCompleted(False)
+                Me.lblInfo.Text = pLocalize.GetString("str_DownloadFallito")
+                Me.Attivita = enmAttivitaWebUpdate.Idle
+            End Try
         Else
             Attivita = enmAttivitaWebUpdate.Completed
             Call CheckUpdateCompleted(False)
@@ -113,7 +121,7 @@ Partial Public Class frmWebUpdate
             rep.Close()
             GetDownloadFileSize = rep.ContentLength
         Catch ex As Exception
-            Me.lblInfo.Text = ex.Message
+            Me.Invoke(New LabelInvoker(AddressOf LabelUpdate), ex.Message)
             GetDownloadFileSize = -1
         End Try
     End Function
@@ -126,7 +134,7 @@ Partial Public Class frmWebUpdate
             Call DisplayBar(0)
             Call CheckUpdate(My.Settings.URLAggiornamenti & "adpupdate.xml?dc=" & Environment.TickCount.ToString(), My.ApplicationSetting.DirectoryDownload & "\adpupdate.xml")
         Else
-            Attivita = enmAttivitaWebUpdate.Completed
+            Attivita = enmAttivitaWebUpdate.Idle
             Call DownloadCompleted(False)
         End If
     End Sub
@@ -202,7 +210,7 @@ Partial Public Class frmWebUpdate
                             Dim scAggiornamento As enmAggiornamento = AggiornamentoDisponibile()
                             If (scAggiornamento And enmAggiornamento.Application) = enmAggiornamento.Application Then
                                 Dim Length As Long = GetDownloadFileSize(My.Settings.URLAggiornamenti & "garritroupdate.zip")
-                                mintContentLength = CInt(Length / 1024)
+                                mintContentLength = CInt(Length / 1024) + 1
                                 Me.Invoke(New BarInvoker(AddressOf DisplayBar), 0)
 
                                 Attivita = enmAttivitaWebUpdate.AppDownloading
@@ -373,7 +381,8 @@ Partial Public Class frmWebUpdate
 
         VersioneRemoto = GetVersioneXml(My.ApplicationSetting.DirectoryDownload & "\adpupdate.xml")
         VersioneLocale = VersioneCorrente
-        If Not String.IsNullOrWhiteSpace(VersioneLocale) AndAlso VersioneRemoto > VersioneLocale Then
+        Dim Remoto As System.Version = Nothing
+        If Not String.IsNullOrWhiteSpace(VersioneLocale) AndAlso System.Version.TryParse(VersioneRemoto, Remoto) AndAlso Remoto > System.Version.Parse(VersioneLocale) Then
             Aggiornamento = Aggiornamento Or enmAggiornamento.Application
         End If
 
