@@ -95,7 +95,8 @@ namespace PortalStub
 		static object Handle(IOwinContext c, string Body)
 		{
 			// The credentials come in a form body; the other values in the query string.
-			string q(string k) => c.Request.Query[k] ?? Microsoft.Owin.Helpers.WebHelpers.ParseForm(Body)[k];
+			IFormCollection form = Microsoft.Owin.Helpers.WebHelpers.ParseForm(Body);
+			string q(string k) => c.Request.Query[k] ?? form[k];
 			string b64(string k) { try { return Encoding.UTF8.GetString(Convert.FromBase64String(q(k) ?? "")); } catch { return ""; } }
 			string session = c.Request.Cookies["SessionID"];
 			bool signed = session != null && Sessions.ContainsKey(session);
