@@ -136,7 +136,7 @@ namespace PRIRORIO.Service
             SystemLog.WriteEntry("GarriTro started STEP 2", EventLogEntryType.Information);
             // An argument of the form /WaitProcess=<pid> makes the GUI wait for that process to
             // exit before starting.
-            if ((((Environment.GetCommandLineArgs()).Any(m => m.Contains("/WaitProcess=")))))
+            if (Environment.GetCommandLineArgs().Any(m => m.Contains("/WaitProcess=")))
             {
                 foreach (string s in Environment.GetCommandLineArgs())
                 {

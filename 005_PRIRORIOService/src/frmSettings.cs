@@ -75,8 +75,8 @@ namespace PRIRORIO.Service
 
                 response = (HttpWebResponse)request.GetResponse();
 
-                int ContentLenght = Convert.ToInt32(response.ContentLength);
-                if (ContentLenght > 0)
+                int contentLength = Convert.ToInt32(response.ContentLength);
+                if (contentLength > 0)
                 {
                     var memoryStream = new MemoryStream();
                     response.GetResponseStream().CopyTo(memoryStream);

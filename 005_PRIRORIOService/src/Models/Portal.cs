@@ -39,7 +39,7 @@ namespace PRIRORIO.Service.Models
         private int mCounter_UrlNotFound = 0;
         private int mCounter_PortaleServizioDisconnesso = 0;
 
-        private ConnectionState mSignalR_PreviusConnectionState = ConnectionState.Disconnected;
+        private ConnectionState mSignalR_PreviousConnectionState = ConnectionState.Disconnected;
         private int mSignalR_SameConnectionStateCount = 0;
 
         private int mSignalR_NoReplyPing = 0;
@@ -216,12 +216,12 @@ namespace PRIRORIO.Service.Models
                         if (mHubConnection != null)
                         {
                             if ((mHubConnection.State == ConnectionState.Connecting || mHubConnection.State == ConnectionState.Reconnecting)
-                                && mSignalR_PreviusConnectionState == mHubConnection.State)
+                                && mSignalR_PreviousConnectionState == mHubConnection.State)
                             {
                                 mSignalR_SameConnectionStateCount++;
                             }
 
-                            mSignalR_PreviusConnectionState = mHubConnection.State;
+                            mSignalR_PreviousConnectionState = mHubConnection.State;
 
                             if (mSignalR_SameConnectionStateCount > 60)
                             {
@@ -301,11 +301,11 @@ namespace PRIRORIO.Service.Models
                 mSettings.ScriviCredenziali(wRequest);
 
                 // Lettura risposta
-                MemoryStream potatoStream = new MemoryStream();
+                MemoryStream inResponse = new MemoryStream();
                 HttpWebResponse wResponse = (HttpWebResponse)wRequest.GetResponse();
-                wResponse.GetResponseStream().CopyTo(potatoStream);
+                wResponse.GetResponseStream().CopyTo(inResponse);
                 wResponse.Close();
-                string buffer = new UTF8Encoding().GetString(potatoStream.ToArray());
+                string buffer = new UTF8Encoding().GetString(inResponse.ToArray());
                 JsonReturn jsonResponse = JsonConvert.DeserializeObject<JsonReturn>(buffer);
                 if (jsonResponse.success)
                 {
@@ -381,7 +381,7 @@ namespace PRIRORIO.Service.Models
 
         public void ConnectAsync(string Host, string SessionID)
         {
-            string hostepunt = Uri.EscapeUriString(Host + "/signalr");
+            string url = Uri.EscapeUriString(Host + "/signalr");
             string query = $"version=1.0&SessionID={SessionID}";
 
             if (mHubConnection != null)
@@ -390,7 +390,7 @@ namespace PRIRORIO.Service.Models
                 mHubConnection = null;
             }
 
-            mHubConnection = new HubConnection(hostepunt, query);
+            mHubConnection = new HubConnection(url, query);
             mHubConnection.StateChanged += Connection_StateChanged;
             mHubConnection.Error += Connection_Error;
 
@@ -516,7 +516,7 @@ namespace PRIRORIO.Service.Models
                 string host = new Uri(mSettings.Host).Host;
                 string url = "https://monitor.brivirix.example/GarriTro/Update?Username=" + MonitorUsername + "&password=" + MonitorPassword + "&Host=" + Convert.ToBase64String(Encoding.UTF8.GetBytes(host));
 
-                var x = new
+                var stato = new
                 {
                     mSigned,
                     PrirorioVersion = modGenerale.VersioneCorrente,
@@ -526,7 +526,7 @@ namespace PRIRORIO.Service.Models
                     mUD.DirectoryNonTrovata
                 };
 
-                string data = JsonConvert.SerializeObject(x);
+                string data = JsonConvert.SerializeObject(stato);
 
                 using (var mStream = new MemoryStream(Encoding.UTF8.GetBytes(data)))
                 {
@@ -551,11 +551,11 @@ namespace PRIRORIO.Service.Models
                         int len = Convert.ToInt32(wResponse.ContentLength);
                         if (len > 0)
                         {
-                            MemoryStream potatoStream = new MemoryStream();
-                            wResponse.GetResponseStream().CopyTo(potatoStream);
+                            MemoryStream inResponse = new MemoryStream();
+                            wResponse.GetResponseStream().CopyTo(inResponse);
 
                             // leggo la stringa di ritorno contenente il jsonResult
-                            string buffer = new UTF8Encoding().GetString(potatoStream.ToArray());
+                            string buffer = new UTF8Encoding().GetString(inResponse.ToArray());
                             JsonReturn jsonResponse = JsonConvert.DeserializeObject<JsonReturn>(buffer);
 
                             if (!jsonResponse.success)
@@ -591,9 +591,9 @@ namespace PRIRORIO.Service.Models
                 int len = Convert.ToInt32(wResponse.ContentLength);
                 if (len > 0)
                 {
-                    MemoryStream potatoStream = new MemoryStream();
-                    wResponse.GetResponseStream().CopyTo(potatoStream);
-                    string buffer = new UTF8Encoding().GetString(potatoStream.ToArray());
+                    MemoryStream inResponse = new MemoryStream();
+                    wResponse.GetResponseStream().CopyTo(inResponse);
+                    string buffer = new UTF8Encoding().GetString(inResponse.ToArray());
                     JsonReturn jsonResponse = JsonConvert.DeserializeObject<JsonReturn>(buffer);
                     if (!jsonResponse.success)
                     {

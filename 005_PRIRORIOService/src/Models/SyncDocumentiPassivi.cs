@@ -12,6 +12,7 @@ using PRIRORIO.Service.Code;
 using static PRIRORIO.Service.Code.Global;
 using PRIRORIO.BradarenModels;
 using PRIRORIO.Shared;
+using PRIRORIO.Shared.Classi;
 using System.Data.Entity;
 
 namespace PRIRORIO.Service.Models
@@ -156,7 +157,7 @@ namespace PRIRORIO.Service.Models
 					// so polling stays stopped until someone sets it back.
 					if (mSigned)
 					{
-						RequestResults result = RichiediNuoviDocumenti();
+						RichiediNuoviDocumenti();
 
 						// The interval is recomputed on every tick because SignalR events can
 						// change mTimerInterval.
@@ -444,7 +445,7 @@ namespace PRIRORIO.Service.Models
 
 					// Only flagged rows with a 36-character portal id are sent, which matches the
 					// length of a Guid string, so new Guid cannot fail on length.
-					List<FPHEAD> fpHeads = db.FPHEAD.Where(m => m.AGGIORNAMENTOHEAD == 1 && m.IDPORTALEHEAD.Length == 36).ToList();
+					List<FPHEAD> fpHeads = db.FPHEAD.Where(m => m.AGGIORNAMENTOHEAD == (int)enmStatoAggiornamentoDocumento.DaAggiornare && m.IDPORTALEHEAD.Length == 36).ToList();
 					foreach (FPHEAD fpHead in fpHeads)
 					{
 						if (!mEnabled) break;
@@ -462,7 +463,7 @@ namespace PRIRORIO.Service.Models
 						// next pass.
 						if (result == RequestResults.NoError || result == RequestResults.InvalidRequest)
 						{
-							fpHead.AGGIORNAMENTOHEAD = 0;
+							fpHead.AGGIORNAMENTOHEAD = (int)enmStatoAggiornamentoDocumento.Aggiornato;
 						}
 						
 					}
