@@ -96,11 +96,9 @@ namespace PRIRORIO.BradarenModels
                 // Se imposta = 0, scorporo l'IVA.
                 if (ivaSemplificata.Imposta == null || ivaSemplificata.Imposta == 0)
                 {
-                    // Despite the name, this is the 100 of a percentage, not a number of currency
-                    // decimals.
-                    decimal currency_ValuesDecimals = 100;
+                    decimal centoPercento = 100;
 
-                    decimal? ImportoDivideAliquota = (ivaSemplificata.Importo * currency_ValuesDecimals) / (currency_ValuesDecimals + ivaSemplificata.Aliquota);
+                    decimal? ImportoDivideAliquota = (ivaSemplificata.Importo * centoPercento) / (centoPercento + ivaSemplificata.Aliquota);
                     decimal? ImponibileScorporato = (ivaSemplificata.Importo - ImportoDivideAliquota);
 
                     ivaSemplificata.Imposta = ImponibileScorporato;

@@ -38,10 +38,6 @@ namespace PRIRORIO.BradarenModels
 
             XmlNode root = xmlDoc.DocumentElement;
 
-            // These identifiers are read but not used by the loop below.
-            string partitaIva = root.SelectSingleNode("FatturaElettronicaHeader/CessionarioCommittente/IdentificativiFiscali/IdFiscaleIVA/IdCodice")?.InnerText.Trim();
-            string codiceFiscale = root.SelectSingleNode("FatturaElettronicaHeader/CessionarioCommittente/IdentificativiFiscali/CodiceFiscale")?.InnerText.Trim();
-
             XmlNodeList nodeList = root.SelectNodes("FatturaElettronicaBody/DatiGenerali/DatiGeneraliDocumento/DatiRitenuta");
             foreach (XmlNode node in nodeList)
             {

@@ -1,4 +1,5 @@
 using PRIRORIO.BradarenModels.Extensions;
+using PRIRORIO.Enums;
 using System;
 using System.Data.Entity;
 using System.Data.Entity.Core.Metadata.Edm;
@@ -52,7 +53,7 @@ namespace PRIRORIO.BradarenModels
 
         public int Test()
         {
-            return ARKNFD.Count(m => m.STATOELABORAZIONENFD != 9);
+            return ARKNFD.Count(m => m.STATOELABORAZIONENFD != (int)enmStatoElaborazioneDocumento.Elaborato);
         }
 
         /// <summary>

@@ -48,11 +48,11 @@ namespace PRIRORIO.BradarenModels.Code
         /// Null or empty text becomes a single space, to match the space-filled columns; a null
         /// length means no trimming.
         /// </summary>
-        public static string ToValidString(string Text, int? MaxLenght)
+        public static string ToValidString(string Text, int? MaxLength)
         {
             if (string.IsNullOrEmpty(Text)) return new string(' ', 1);
-            if (MaxLenght == null) return Text;
-            return Text.Truncate(MaxLenght.Value);
+            if (MaxLength == null) return Text;
+            return Text.Truncate(MaxLength.Value);
         }
 
         /// <summary>
