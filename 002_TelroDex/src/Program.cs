@@ -43,18 +43,18 @@ namespace TelroDex
 
         private static void MoveSourceFiles(DirectoryInfo diSource, DirectoryInfo diDestination)
         {
-            DateTime toDday = DateTime.Now.Date;
+            DateTime today = DateTime.Now.Date;
             List<string> file_list = new List<string>();
 
             // EnumerateFiles("*.xml") can also match longer extensions such as ".xmlx" through
             // short 8.3 names, so the exact Extension check keeps only ".xml". Both dates are
             // truncated to midnight, so a file qualifies from its 366th calendar day onward.
             file_list.AddRange(diSource.EnumerateFiles(@"*.xml")
-                .Where(m => m.Extension == ".xml" && (toDday - m.CreationTime.Date).TotalDays > 365)
+                .Where(m => m.Extension == ".xml" && (today - m.CreationTime.Date).TotalDays > 365)
                 .Select(m => m.FullName));
 
             file_list.AddRange(diSource.EnumerateFiles(@"*.log")
-                .Where(m => m.Extension == ".log" && (toDday - m.CreationTime.Date).TotalDays > 365)
+                .Where(m => m.Extension == ".log" && (today - m.CreationTime.Date).TotalDays > 365)
                 .Select(m => m.FullName));
 
             foreach (string file in file_list)

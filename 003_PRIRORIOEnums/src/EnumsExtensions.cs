@@ -42,7 +42,7 @@ namespace PRIRORIO.Enums {
                 // The key is the enum type's simple name without namespace, so two enums with the
                 // same name in different namespaces share one resource entry. For flag
                 // combinations ToString yields "A, B", which becomes part of the key as it stands.
-                string text = rm.GetString(value.GetType().Name.ToString() + "_" + value.ToString());
+                string text = rm.GetString(value.GetType().Name + "_" + value.ToString());
                 if (text != null) {
                     // The resource text is used as a format string; a placeholder such as {1} with
                     // fewer args makes string.Format throw FormatException, which the catch below
@@ -72,7 +72,7 @@ namespace PRIRORIO.Enums {
             ResourceManager rm = Resource.ResourceManager;
             // The key is built before the try so that the same key can be returned both when no
             // entry exists and when the lookup throws.
-            string key = value.GetType().Name.ToString() + "_" + value.ToString() + "_IconClass";
+            string key = value.GetType().Name + "_" + value.ToString() + "_IconClass";
             try {
                 var value1 = rm.GetString(key);
                 if (value1 != null) {
@@ -98,7 +98,7 @@ namespace PRIRORIO.Enums {
             ResourceManager rm = Resource.ResourceManager;
             try
             {
-                string text = rm.GetString(value.GetType().Name.ToString() + "_" + value.ToString() + "_Description");
+                string text = rm.GetString(value.GetType().Name + "_" + value.ToString() + "_Description");
                 if (text != null)
                 {
                     return string.Format(text, arg);
@@ -130,7 +130,7 @@ namespace PRIRORIO.Enums {
             ResourceManager rm = Resource.ResourceManager;
             try
             {
-                string text = rm.GetString(value.GetType().Name.ToString() + "_" + value.ToString() + "_Short");
+                string text = rm.GetString(value.GetType().Name + "_" + value.ToString() + "_Short");
                 if (text != null)
                 {
                     return string.Format(text, arg);
@@ -156,7 +156,7 @@ namespace PRIRORIO.Enums {
             ResourceManager rm = Resource.ResourceManager;
             try
             {
-                string text = rm.GetString(value.GetType().Name.ToString() + "_" + value.ToString() + "_Abbreviation");
+                string text = rm.GetString(value.GetType().Name + "_" + value.ToString() + "_Abbreviation");
                 if (text != null)
                 {
                     return string.Format(text, arg);
@@ -203,7 +203,7 @@ namespace PRIRORIO.Enums {
             try {
                 // Works from a member name string, so the value need not be a defined member of
                 // enumType; any string forms a key the same way as Localize.
-                var t = rm.GetString(enumType.Name.ToString() + "_" + value.ToString());
+                var t = rm.GetString(enumType.Name + "_" + value.ToString());
                 if (t != null) {
                     return string.Format(t, arg);
                 }
@@ -225,7 +225,7 @@ namespace PRIRORIO.Enums {
             ResourceManager rm = Resource.ResourceManager;
             // Same key shape as IconClass, so both produce identical results for the same type and
             // member name.
-            string key = enumType.Name.ToString() + "_" + value.ToString() + "_IconClass";
+            string key = enumType.Name + "_" + value.ToString() + "_IconClass";
             try {
                 var t = rm.GetString(key);
                 if (t != null) {

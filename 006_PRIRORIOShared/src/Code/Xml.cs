@@ -19,12 +19,12 @@ namespace PRIRORIO.Shared.Code
             xmlDocument.XmlResolver = null;
             using (MemoryStream ms = new MemoryStream(Bytes))
             {
-                using (StreamReader sw = new StreamReader(ms))
+                using (StreamReader reader = new StreamReader(ms))
                 {
-                    sw.BaseStream.Flush();
-                    sw.BaseStream.Position = 0;
+                    reader.BaseStream.Flush();
+                    reader.BaseStream.Position = 0;
                     // Throws XmlException on malformed content.
-                    xmlDocument.Load(sw);
+                    xmlDocument.Load(reader);
                 }
             }
             return xmlDocument;
