@@ -31,7 +31,7 @@ Public Module WI
             ' Imposta UI level  
             MWI.UILevel = MsiUILevel.msiUILevelNone
             Dim PrdCode As String
-            Dim PrdUC As String
+            Dim PrdName As String
             Dim Version() As String
             For I As Integer = 0 To MWI.Products.Count - 1
                 ' Errors for a single product are swallowed, so the search goes on with the next
@@ -39,10 +39,10 @@ Public Module WI
                 Try
                     '{41750000-021D-0000-0000-0000000FF1CE}
                     PrdCode = MWI.Products.Item(I)
-                    PrdUC = MWI.ProductInfo(PrdCode, "InstalledProductName")
+                    PrdName = MWI.ProductInfo(PrdCode, "InstalledProductName")
                     ' The name match narrows the candidates first. UpgradeCode is then read by
                     ' opening a session on each matching product.
-                    If PrdUC = InstalledProductName Then
+                    If PrdName = InstalledProductName Then
                         Dim sessione As Session = MWI.OpenProduct(PrdCode)
                         If sessione IsNot Nothing Then
                             If sessione.ProductProperty("UpgradeCode") = UpdateCode Then
@@ -90,12 +90,12 @@ Public Module WI
             ' Imposta UI level  
             MWI.UILevel = MsiUILevel.msiUILevelNone
             Dim PrdCode As String
-            Dim PrdUC As String
+            Dim PrdName As String
             For I As Integer = 0 To MWI.Products.Count - 1
                 '{41750000-021D-0000-0000-0000000FF1CE}
                 PrdCode = MWI.Products.Item(I)
-                PrdUC = MWI.ProductInfo(PrdCode, "InstalledProductName")
-                If PrdUC = InstalledProductName Then
+                PrdName = MWI.ProductInfo(PrdCode, "InstalledProductName")
+                If PrdName = InstalledProductName Then
                     Dim sessione As Session = MWI.OpenProduct(PrdCode)
                     If sessione IsNot Nothing Then
                         If sessione.ProductProperty("UpgradeCode") = UpdateCode Then
@@ -186,12 +186,12 @@ Public Module WI
             ' Imposta UI level  
             MWI.UILevel = MsiUILevel.msiUILevelNone
             Dim PrdCode As String
-            Dim PrdUC As String
+            Dim PrdName As String
             For I As Integer = 0 To MWI.Products.Count - 1
                 '{41750000-021D-0000-0000-0000000FF1CE}
                 PrdCode = MWI.Products.Item(I)
-                PrdUC = MWI.ProductInfo(PrdCode, "InstalledProductName")
-                If PrdUC = InstalledProductName Then
+                PrdName = MWI.ProductInfo(PrdCode, "InstalledProductName")
+                If PrdName = InstalledProductName Then
                     Dim sessione As Session = MWI.OpenProduct(PrdCode)
                     If sessione IsNot Nothing Then
                         If sessione.ProductProperty("UpgradeCode") = UpdateCode Then

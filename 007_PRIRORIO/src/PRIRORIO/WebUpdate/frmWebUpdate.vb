@@ -47,7 +47,7 @@ Partial Public Class frmWebUpdate
     Private Delegate Sub BarInvoker(ByVal KbCount As Integer)
     Private Delegate Sub ChangeAttivitaInvoker(ByVal Value As enmAttivitaWebUpdate)
     Public Delegate Sub Change_Attivita_Handler(ByVal sender As Object, ByVal Attivita As enmAttivitaWebUpdate)
-    Private Delegate Sub CheckUpdateFinishedInvoker(ByVal NewVersionAvaible As Boolean)
+    Private Delegate Sub CheckUpdateFinishedInvoker(ByVal NewVersionAvailable As Boolean)
     Private Delegate Sub DownloadFinishedInvoker(ByVal Aborted As Boolean)
     Private Delegate Sub ExtractProgressInvoker(ByVal sender As Object, e As ExtractProgressEventArgs)
     Private Delegate Sub LabelInvoker(ByVal Text As String)
@@ -172,12 +172,12 @@ Partial Public Class frmWebUpdate
         End Try
     End Sub
 
-    Private Sub CheckUpdateCompleted(ByVal NewVersionAvaible As Boolean)
+    Private Sub CheckUpdateCompleted(ByVal NewVersionAvailable As Boolean)
         With pLocalize
             Call EnableCloseButton(Me, Me.CreateParams)
             Me.btnDownload.Enabled = True
             Me.btnAnnulla.Enabled = False
-            If NewVersionAvaible Then
+            If NewVersionAvailable Then
                 Me.lblInfo.Text = .GetString("str_AggiornamentoDisponibile")
             Else
                 Me.lblInfo.Text = .GetString("str_NessunAggiornamento")
@@ -269,7 +269,7 @@ Partial Public Class frmWebUpdate
     End Sub
 
     Private Sub ChangeAttivitaUpdate(ByVal Value As enmAttivitaWebUpdate)
-        Me.Text = String.Format("{0} WebUpdate - {1}", "GarriTro", Value.ToString())
+        Me.Text = String.Format("{0} WebUpdate - {1}", pcstAppInstalledProductName, Value.ToString())
         RaiseEvent Change_Attivita(Me, Value)
     End Sub
 
@@ -278,7 +278,7 @@ Partial Public Class frmWebUpdate
     End Sub
 
     Private Sub frmWebUpdate_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Me.Text = String.Format("{0} WebUpdate", "GarriTro")
+        Me.Text = String.Format("{0} WebUpdate", pcstAppInstalledProductName)
         Me.Localize()
         InizializzaPercorsoLavoro()
     End Sub

@@ -147,16 +147,14 @@ Public Module modGenerale
         ' &H200 is CS_NOCLOSE. GCL_STYLE changes the window class, so every window of that class
         ' loses its close button.
         Cp.ClassStyle = Cp.ClassStyle Or &H200
-        Dim z As IntPtr = New IntPtr(Cp.ClassStyle)
-        Dim p As IntPtr = SetClassLong(hWnd, ClassLongFlags.GCL_STYLE, z)
+        SetClassLong(hWnd, ClassLongFlags.GCL_STYLE, New IntPtr(Cp.ClassStyle))
     End Sub
 
     Friend Sub EnableCloseButton(ByVal Form As Form, ByVal Cp As CreateParams)
         Dim hWnd As New Runtime.InteropServices.HandleRef(Nothing, Form.Handle)
         ' Only CS_NOCLOSE is cleared; the other style bits from Cp are written back unchanged.
         Cp.ClassStyle = Cp.ClassStyle And Not &H200
-        Dim z As IntPtr = New IntPtr(Cp.ClassStyle)
-        Dim p As IntPtr = SetClassLong(hWnd, ClassLongFlags.GCL_STYLE, z)
+        SetClassLong(hWnd, ClassLongFlags.GCL_STYLE, New IntPtr(Cp.ClassStyle))
     End Sub
 
     Public Function CheckUpdate(ByVal Handler As Global.PRIRORIO.WebUpdate.frmWebUpdate.Change_Attivita_Handler) As frmWebUpdate
