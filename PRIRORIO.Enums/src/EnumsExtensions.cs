@@ -74,9 +74,9 @@ namespace PRIRORIO.Enums {
             // entry exists and when the lookup throws.
             string key = value.GetType().Name + "_" + value.ToString() + "_IconClass";
             try {
-                var value1 = rm.GetString(key);
-                if (value1 != null) {
-                    return value1;
+                var text = rm.GetString(key);
+                if (text != null) {
+                    return text;
                 }
                 // No formatting is applied to icon classes, so braces in the resource text are
                 // returned unchanged.
